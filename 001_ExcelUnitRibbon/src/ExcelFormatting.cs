@@ -159,24 +159,24 @@ namespace ExcelUnitRibbon
 
             // A COM object here is typically a range reference; the workbook macro is asked to
             // turn it into a value. If the macro call fails, the exception is swallowed and the
-            // original object is used for the conversion below.
+            // original object, released all the same, is left to the conversion below.
             if (Marshal.IsComObject(o))
             {
+                object o1 = o;
                 try
                 {
-                    object o1 = o;
                     o = Globals.ThisAddIn.Application.Run("internal_capeValueFromRange", o);
-                    // The original COM object is released only after Run has returned, because Run
-                    // still needs it as its argument.
-                    Marshal.ReleaseComObject(o1);
-
-                    if (o is int)
-                    { 
-                        ThrowExceptionForInt((int)o);
-                    }
                 }
                 catch (System.Exception ) 
                 { }
+                // The original COM object is released only after Run has returned or failed,
+                // because Run still needs it as its argument.
+                Marshal.ReleaseComObject(o1);
+
+                if (o is int)
+                { 
+                    ThrowExceptionForInt((int)o);
+                }
             }
 
             // The unboxing cast succeeds only for a boxed double, so ints, strings and arrays all
@@ -216,18 +216,18 @@ namespace ExcelUnitRibbon
             }
             if (Marshal.IsComObject(o))
             {
+                object oOld = o;
                 try
                 {
-                    object oOld = o;
                     o = Globals.ThisAddIn.Application.Run("internal_capeValueFromRange", o);
-                    Marshal.ReleaseComObject(oOld);
-                    if (o is int)
-                    {
-                        ThrowExceptionForInt((int)o);
-                    }
                 }
                 catch (Exception)
                 { }
+                Marshal.ReleaseComObject(oOld);
+                if (o is int)
+                {
+                    ThrowExceptionForInt((int)o);
+                }
             }
             double[] r;
             // Range values arrive as object[,] holding boxed values; each element must be a boxed
@@ -560,6 +560,8 @@ namespace ExcelUnitRibbon
                                     strTranspose = s.Substring(1, s.Length - 4);
                                 }
                             }
+                            catch (Exception)
+                            { }
                             finally
                             {
                                 // The user's alert setting is restored even if adding or deleting

@@ -31,6 +31,7 @@ namespace ExcelUnitRibbon
         }
         private FormulaMode mode;
         private StringBuilder content = new StringBuilder();
+        private String res;
 
         public FormulaWriter(bool asFormula)
         {
@@ -94,8 +95,7 @@ namespace ExcelUnitRibbon
 
         public void add(char c)
         {
-            prepArg();
-            content.Append(c);
+            add(c.ToString());
         }
 
         /// <summary>
@@ -122,10 +122,11 @@ namespace ExcelUnitRibbon
 
         /// <summary>
         /// Closes the output: an empty formula becomes ="" and an open literal gets its closing
-        /// quote.
+        /// quote. The result is kept, so repeated calls return the same text.
         /// </summary>
         public override String ToString()
         {
+            if (res != null) return res;
             switch (mode)
             {
                 case FormulaMode.Start:
@@ -148,11 +149,11 @@ namespace ExcelUnitRibbon
                     r = r.Substring(2);
                     r = r.Substring(0, r.Length - 1);
                     r = r.Replace("\"\"", "\"");
-                    return r;
+                    return res = r;
                 }
             }
 
-            return content.ToString();
+            return res = content.ToString();
         }
 
         /// <summary>
