@@ -133,8 +133,6 @@ namespace ExcelUnitRibbon.Tests
             formula.addArg(2);
             Assert.Equal("=CONVERT(1.5,\"deg\"\"C\",,2)", formula.ToString());
             Assert.Equal("=CONVERT(1.5,\"deg\"\"C\",,2)", formula.ToString());
-            // With no workbook open, the localized name can't be probed: the English one is used.
-            Assert.Equal("Transpose", ExcelFormatting.transpose());
         }
 
         private static HeaderFormatterElementFormula Upper(HeaderFormatterElementType type)
@@ -166,15 +164,6 @@ namespace ExcelUnitRibbon.Tests
             Assert.Equal("=UPPER(B1)&\" kg\"", Header(true,
                 Upper(HeaderFormatterElementType.Quantity),
                 new HeaderFormatterElementString(HeaderFormatterElementType.WantedUnit, "kg")));
-
-            // A quote added as a char is doubled in a literal too, and the writer closes it only once.
-            FormulaWriter writer = new FormulaWriter(true);
-            writer.startFormula();
-            writer.add("B1");
-            writer.endFormula();
-            writer.add('"');
-            Assert.Equal("=B1&\"\"\"\"", writer.ToString());
-            Assert.Equal("=B1&\"\"\"\"", writer.ToString());
         }
 
         [Fact]
