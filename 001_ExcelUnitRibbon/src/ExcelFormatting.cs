@@ -40,7 +40,6 @@ namespace ExcelUnitRibbon
         {
             if (fmt == null)
             {
-                int[] grp = new int[0];
                 fmt = new System.Globalization.NumberFormatInfo();
                 // When Excel is set to use system separators, its DecimalSeparator property is not
                 // the one in effect, so the current culture is read instead.
@@ -66,7 +65,7 @@ namespace ExcelUnitRibbon
                 fmt.NumberDecimalDigits = 20;
                 // Pattern 1 writes negatives as "-n" instead of using parentheses.
                 fmt.NumberNegativePattern = 1;
-                fmt.NumberGroupSizes = grp;
+                fmt.NumberGroupSizes = new int[0];
             }
         }
         internal static  System.Globalization.NumberFormatInfo format
@@ -287,8 +286,8 @@ namespace ExcelUnitRibbon
             else if (o is Object[])
             {
                 object[] o2 = (object[])o;
-                int iResult = o2.GetLowerBound(0);
-                if (o2.GetUpperBound(0) - iResult + 1 != nExpected)
+                int iLow = o2.GetLowerBound(0);
+                if (o2.GetUpperBound(0) - iLow + 1 != nExpected)
                 {
                     throw new Exception("Unexpected number of values");
                 }
@@ -297,7 +296,7 @@ namespace ExcelUnitRibbon
                 {
                     try
                     {
-                        r[i] = (double)o2[iResult + i];
+                        r[i] = (double)o2[iLow + i];
                     }
                     catch
                     {
@@ -308,9 +307,9 @@ namespace ExcelUnitRibbon
             else if (o is double[])
             {
                 double[] o2 = (double[])o;
-                int iTarget = o2.GetLowerBound(0);
+                int iLow = o2.GetLowerBound(0);
 
-                if (o2.GetUpperBound(0) - iTarget + 1 != nExpected)
+                if (o2.GetUpperBound(0) - iLow + 1 != nExpected)
                 {
                     throw new Exception("Unexpected number of values");
                 }
@@ -318,33 +317,33 @@ namespace ExcelUnitRibbon
                 r = new double[nExpected];
                 for (int i = 0; i < nExpected; i++)
                 {
-                    r[i] = (double)o2[iTarget + i];
+                    r[i] = o2[iLow + i];
                 }
             }
             else if (o is System.Array)
             {
                 System.Array o2 = (System.Array)o;
                 r = new double[nExpected];
-                int iTarget  = o2.GetLowerBound(0);
-                int len0 = o2.GetUpperBound(0) - iTarget + 1;
+                int iLow0 = o2.GetLowerBound(0);
+                int len0 = o2.GetUpperBound(0) - iLow0 + 1;
                 if (o2.Rank == 2)
                 {
-                    int iTarget2 = o2.GetLowerBound(1);
-                    int len1 = o2.GetUpperBound(1) - iTarget2 + 1;
-                    int[] r2 = new int[2];
+                    int iLow1 = o2.GetLowerBound(1);
+                    int len1 = o2.GetUpperBound(1) - iLow1 + 1;
+                    int[] index = new int[2];
                     if (len0 == 1)
                     {
                         if (len1!=nExpected)
                         {
                             throw new Exception("Unexpected number of values");
                         }
-                        r2[0] = iTarget;
+                        index[0] = iLow0;
                         for (int i = 0; i < nExpected; i++)
                         {
                             try
                             {
-                                r2[1] = i + iTarget2;
-                                r[i] = (double)o2.GetValue(r2);
+                                index[1] = i + iLow1;
+                                r[i] = (double)o2.GetValue(index);
                             }
                             catch
                             {
@@ -358,13 +357,13 @@ namespace ExcelUnitRibbon
                         {
                             throw new Exception("Unexpected number of values");
                         }
-                        r2[1] = iTarget2;
+                        index[1] = iLow1;
                         for (int i = 0; i < nExpected; i++)
                         {
                             try
                             {
-                                r2[0] = i + iTarget;
-                                r[i] = (double)o2.GetValue(r2);
+                                index[0] = i + iLow0;
+                                r[i] = (double)o2.GetValue(index);
                             }
                             catch
                             {
@@ -388,7 +387,7 @@ namespace ExcelUnitRibbon
                     {
                         try
                         {
-                            r[i] = (double)o2.GetValue(i + iTarget);
+                            r[i] = (double)o2.GetValue(i + iLow0);
                         }
                         catch
                         {
@@ -402,7 +401,7 @@ namespace ExcelUnitRibbon
             {
                 double[,] o2 = (double[,])o;
                 int iRow = o2.GetLowerBound(0);
-                int iCol = o2.GetLowerBound(1);;
+                int iCol = o2.GetLowerBound(1);
                 int len0 = o2.GetUpperBound(0) - iRow + 1;
                 int len1 = o2.GetUpperBound(1) - iCol + 1;
 
@@ -535,7 +534,7 @@ namespace ExcelUnitRibbon
                         // probe below throws or returns an unexpected form.
                         strTranspose = "Transpose";
 
-                        dynamic oTempBook = null, oTempSheets = null, oTempSheet = null, oTempCell1 = null;
+                        dynamic oTempBook = null, oTempSheets = null, oTempSheet = null, oTempCell = null;
 
                         try
                         {
@@ -548,9 +547,9 @@ namespace ExcelUnitRibbon
                                 oTempBook = Globals.ThisAddIn.Application.ActiveWorkbook;
                                 oTempSheets = oTempBook.Sheets;
                                 oTempSheet = oTempSheets.Add();
-                                oTempCell1 = oTempSheet.Cells[1, 1];
-                                oTempCell1.Formula = "=Transpose(1)";
-                                String s = oTempCell1.FormulaLocal;
+                                oTempCell = oTempSheet.Cells[1, 1];
+                                oTempCell.Formula = "=Transpose(1)";
+                                String s = oTempCell.FormulaLocal;
                                 oTempSheet.Delete();
                                 if (s.StartsWith("=") && s.EndsWith("(1)"))
                                 {
@@ -574,7 +573,7 @@ namespace ExcelUnitRibbon
                             if (oTempBook != null) Marshal.ReleaseComObject(oTempBook);
                             if (oTempSheets != null) Marshal.ReleaseComObject(oTempSheets);
                             if (oTempSheet != null) Marshal.ReleaseComObject(oTempSheet);
-                            if (oTempCell1 != null) Marshal.ReleaseComObject(oTempCell1);
+                            if (oTempCell != null) Marshal.ReleaseComObject(oTempCell);
                         }
 
                     }
