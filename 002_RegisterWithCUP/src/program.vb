@@ -72,7 +72,7 @@ Module RegisterWithCUP
         Dim option_pos As Integer
         Dim cup_path As String
         Dim msg As String
-        Dim cup As String
+        Dim cup_error As String
 
         Dim cmdLine As String = Environment.CommandLine()
 
@@ -99,7 +99,7 @@ Module RegisterWithCUP
         If Not options Is Nothing Then
             ' Replace any spaces and indicators (/ and - characters)
             options = options.Replace(" ", "")
-            options = options.Replace(ChrW(9), "")
+            options = options.Replace(vbTab, "")
             options = options.Replace("/", "")
             options = options.Replace("-", "")
 
@@ -170,12 +170,12 @@ Module RegisterWithCUP
                     args = "/addfeature EPA """ + war_folder + """ www.updates.example:cup/epa " + warVersion
                 End If
                 ' On a nonzero exit the message ends right after "Failed to run CUP: ".
-                cup = Nothing
-                If Not RunAndWait(cup_path, args, cup) Then
-                    cup = "Failed to run CUP: " & cup
-                    Console.WriteLine(cup)
+                cup_error = Nothing
+                If Not RunAndWait(cup_path, args, cup_error) Then
+                    cup_error = "Failed to run CUP: " & cup_error
+                    Console.WriteLine(cup_error)
                     If Not silent Then
-                        MsgBox(cup, MsgBoxStyle.Critical, "RegisterWithCUP:")
+                        MsgBox(cup_error, MsgBoxStyle.Critical, "RegisterWithCUP:")
                     End If
                     Return
                 End If
